@@ -1435,14 +1435,14 @@ ErrorExit2:
             If (DownloadEEPROM() = False) Then Exit Sub
         Else
             ' Each 0x1000 region holds 32 slots of 0x80 bytes, one per pocket. For example, pocket
-            ' 3 (count 2) starts at 0x8100 here, and at 0x9100 and 0xB100 below.
+            ' 3 (count 2) starts at 0x8100 here, and at 0x9100, 0xA100 and 0xB100 below.
             g_intStartAddrs = (c_intNamesDataAddress + (&H80 * G_intRestoreCount))
             g_intBlockSize = &H80
             If (DownloadEEPROM() = False) Then Exit Sub
             g_intStartAddrs = (&H9000 + (&H80 * G_intRestoreCount))
             g_intBlockSize = &H80
             If (DownloadEEPROM() = False) Then Exit Sub
-            g_intStartAddrs = &HA000
+            g_intStartAddrs = (&HA000 + (&H80 * G_intRestoreCount))
             g_intBlockSize = &H80
             If (DownloadEEPROM() = False) Then Exit Sub
             g_intStartAddrs = (&HB000 + (&H80 * G_intRestoreCount))

@@ -73,6 +73,11 @@ Public Class JobTests
         Restores("RestoreNameTarget", 0, "Names restore complete.", &H8000, &H4000)
     End Sub
 
+    <Fact>
+    Public Sub RestoreNameForOnePocketWritesOnlyItsFourSlots()
+        Restores("RestoreNameTarget", 3, "Name restore complete.", &H8100, &H80, &H9100, &H80, &HA100, &H80, &HB100, &H80)
+    End Sub
+
     ''' <summary>
     ''' Restores a .backup file onto a board whose EEPROM holds 0x5A throughout, and checks that it
     ''' then holds the file's bytes, or 0xFF where the file has none, in the given regions (start and
