@@ -9,11 +9,11 @@ Friend Class Bench
     Private Shared count As Integer
     Public ReadOnly Link As String = "/dev/ttyACMtest" & Interlocked.Increment(count)
     Public ReadOnly Board As IndexerBoard
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Public ReadOnly Form As FormUI
 
     ''' <summary>Starts the board, on the given EEPROM image where one is given, then the form.</summary>
     Public Sub New(Optional ByVal eeprom As Byte() = Nothing)
-        Dim folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
         If eeprom IsNot Nothing Then File.WriteAllBytes(Path.Combine(folder, "eeprom.bin"), eeprom)
         Board = New IndexerBoard(Link, folder)
@@ -79,6 +79,7 @@ Friend Class Bench
     Public Sub Dispose() Implements IDisposable.Dispose
         Close(Form)
         Board.Dispose()
+        Directory.Delete(folder, True)
     End Sub
 
 End Class
