@@ -71,7 +71,7 @@ Public Class IndexerBoard
                 If buffer(i) = AscW(":") Then record.Clear()
                 If buffer(i) = 3 OrElse (record.Length = 0 AndAlso buffer(i) <> AscW(":")) Then Continue For
                 record.Append(ChrW(buffer(i)))
-                If record.Length = 3 AndAlso Not Integer.TryParse(record.ToString(1, 2), Globalization.NumberStyles.HexNumber, Nothing, length) Then length = 0
+                If record.Length = 3 Then Integer.TryParse(record.ToString(1, 2), Globalization.NumberStyles.HexNumber, Nothing, length)
                 If record.Length >= 11 AndAlso record.Length = 11 + 2 * length Then
                     Answer(record.ToString())
                     record.Clear()
