@@ -40,6 +40,10 @@ Friend Class Bench
         Return CType(form.Invoke(work), T)
     End Function
 
+    Public Shared Sub Ui(ByVal form As FormUI, ByVal work As Action)
+        form.Invoke(work)
+    End Sub
+
     Public Shared Function Message(ByVal form As FormUI, ByVal label As String) As String
         Return Ui(form, Function() form.Controls(label).Text)
     End Function
@@ -50,11 +54,10 @@ Friend Class Bench
 
     ''' <summary>Chooses the port (the board's by default) and connects, as Connection > Connect does.</summary>
     Public Function Connect(Optional ByVal port As String = Nothing) As String
-        Ui(Form, Function()
+        Ui(Form, Sub()
                      Ports(Form).Text = If(port, Link)
                      Form.ComConnect()
-                     Return True
-                 End Function)
+                 End Sub)
         Return Message(Form, "lblComMessage")
     End Function
 
@@ -69,11 +72,10 @@ Friend Class Bench
     ''' <summary>Closes a form with no port chosen, so that none stays saved for the next start.</summary>
     Public Shared Sub Close(ByVal form As FormUI)
         If form.IsDisposed Then Return
-        Ui(form, Function()
+        Ui(form, Sub()
                      Ports(form).Text = ""
                      form.Close()
-                     Return True
-                 End Function)
+                 End Sub)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -115,7 +115,7 @@ Public Class JobTests
     Public Sub ExitSavesThePortSoTheNextStartReconnects()
         Using bench As New Bench()
             bench.Connect()
-            Bench.Ui(bench.Form, Function() GetType(FormUI).GetMethod("ExitToolStripMenuItem_Click", Any).Invoke(bench.Form, {Nothing, EventArgs.Empty}))
+            Bench.Ui(bench.Form, Sub() GetType(FormUI).GetMethod("ExitToolStripMenuItem_Click", Any).Invoke(bench.Form, {Nothing, EventArgs.Empty}))
             Dim settings = GetType(FormUI).Assembly.GetType("IndexerDownloadSTMcustomer.My.MySettings").GetProperty("Default").GetValue(Nothing)
             CType(settings, Configuration.ApplicationSettingsBase).Reload()
             Dim again = Bench.StartForm()

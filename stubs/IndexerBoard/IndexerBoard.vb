@@ -72,7 +72,7 @@ Public Class IndexerBoard
                 If buffer(i) = 3 OrElse (record.Length = 0 AndAlso buffer(i) <> AscW(":")) Then Continue For
                 record.Append(ChrW(buffer(i)))
                 If record.Length = 3 Then Integer.TryParse(record.ToString(1, 2), Globalization.NumberStyles.HexNumber, Nothing, length)
-                If record.Length >= 11 AndAlso record.Length = 11 + 2 * length Then
+                If record.Length = 11 + 2 * length Then
                     Answer(record.ToString())
                     record.Clear()
                 End If
@@ -110,10 +110,11 @@ Public Class IndexerBoard
             Case FormUI.recTypes.REC_WRITE_OPEN
                 If data(0) = &HFF AndAlso selected >= 0 AndAlso selected <> FormUI.memTypes.MEM_EEPROM Then
                     EraseMemory(selected)
-                    For busy = 1 To 3
+                    For busy = 1 To 2
                         Thread.Sleep(1000)
-                        If busy < 3 Then Send(FormUI.recTypes.ACK_NULL)
+                        Send(FormUI.recTypes.ACK_NULL)
                     Next
+                    Thread.Sleep(1000)
                 End If
                 Send(FormUI.recTypes.ACK)
             Case FormUI.recTypes.REC_EXTD_LIN_ADDRS
