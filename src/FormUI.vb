@@ -87,7 +87,7 @@ Public Class FormUI
     Private COMStimeoutTimer As New System.Timers.Timer
     ''' <summary>
     ''' Created unstarted so that ThreadsClear can query them before any action has run. An
-    ''' unstarted thread does not report Running.
+    ''' unstarted thread is not alive.
     ''' </summary>
     Private UpdateSoftware As New System.Threading.Thread(AddressOf UpdateSoftwareTarget)
     Private FullBackup As New System.Threading.Thread(AddressOf FullBackupTarget)
@@ -2028,11 +2028,11 @@ CloseFile:
 
     Public Function ThreadsClear() As Boolean
 
-        If FullBackup.ThreadState = Threading.ThreadState.Running Then Return (False)
-        If RestoreFull.ThreadState = Threading.ThreadState.Running Then Return (False)
-        If RestoreName.ThreadState = Threading.ThreadState.Running Then Return (False)
-        If RestoreConfig.ThreadState = Threading.ThreadState.Running Then Return (False)
-        If UpdateSoftware.ThreadState = Threading.ThreadState.Running Then Return (False)
+        If FullBackup.IsAlive Then Return (False)
+        If RestoreFull.IsAlive Then Return (False)
+        If RestoreName.IsAlive Then Return (False)
+        If RestoreConfig.IsAlive Then Return (False)
+        If UpdateSoftware.IsAlive Then Return (False)
 
         Return (True)
 

@@ -21,7 +21,15 @@ Public Class JobTests
         Using bench As New Bench()
             bench.Connect()
             Dim hex = WriteFile(Product(ThisProduct), Rec(&H80, 0, 0), Rec(4, 0, 8, 1), Rec(0, &HF000, 1, 2, 3), Rec(&H80, 0, 2), Rec(0, &H40, 5, 6), Rec(1, 0))
-            Assert.Equal("Complete.", bench.Run("UpdateSoftwareTarget", hex))
+            Dim done As String = Nothing
+            ' Started as the menu item starts it. While it sleeps after naming a section, no other job may start.
+            Dim job As New Thread(Sub() done = bench.Run("UpdateSoftwareTarget", hex))
+            SetField(bench.Form, "UpdateSoftware", job)
+            job.Start()
+            Assert.True(SpinWait.SpinUntil(Function() Bench.Message(bench.Form, "lblInfoMessage") = "Application code FLASH.", 10000))
+            Assert.False(bench.Form.ThreadsClear())
+            job.Join()
+            Assert.Equal("Complete.", done)
             Assert.Equal(New Byte() {1, 2, 3, &HFF}, bench.Board.Memories(0).Take(4))
             Assert.Equal(New Byte() {&HFF, 5, 6, &HFF}, bench.Board.Memories(2).Skip(&H3F).Take(4))
         End Using
