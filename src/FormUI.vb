@@ -2043,8 +2043,9 @@ CloseFile:
 
         If Not System.Diagnostics.Debugger.IsAttached Then
             ' Outside the debugger this reads the ClickOnce deployment version. That version
-            ' exists only when the application was launched as a ClickOnce deployment.
-            strVersion = My.Application.Deployment.CurrentVersion.ToString
+            ' exists only when the application was launched as a ClickOnce deployment, so any
+            ' other copy shows its assembly version.
+            strVersion = If(My.Application.IsNetworkDeployed, My.Application.Deployment.CurrentVersion.ToString, My.Application.Info.Version.ToString)
         Else
             strVersion = "Debug Mode"
         End If
