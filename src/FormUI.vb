@@ -1699,7 +1699,7 @@ ErrorExit2:
             strTemp = BuildOutstring()
             If (SendStrLineRead(strTemp) = False) Then Return False
 
-            For i = 0 To (out_data_buff(0))
+            For i = 0 To (out_data_buff(0) - 1)
                 g_eeprom((intLoadOffset + i)) = in_data_buff(i)
             Next
             '
@@ -1743,7 +1743,7 @@ ErrorExit2:
                 Return (False)
             End Try
             '
-            For i = 0 To (out_data_buff(0))
+            For i = 0 To (out_data_buff(0) - 1)
                 g_eeprom((intLoadOffset + i)) = in_data_buff(i)
             Next
             '
