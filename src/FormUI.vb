@@ -575,25 +575,25 @@ Public Class FormUI
     ''' returns with the message already shown.
     ''' </summary>
     Private Sub UpdateSoftwareTarget()
-        Dim totalCount1 As Integer()
+        Dim sectionMemType As Integer()
         Dim eraseCount As Integer()
         Dim downloadCount As Integer()
         Dim memoryCount As Integer
-        Dim x, y, z As Integer
+        Dim x, y, sectionLines As Integer
         '
-        totalCount1 = New Integer((memTypes.MEM_TOOMANY)) {}
+        sectionMemType = New Integer((memTypes.MEM_TOOMANY)) {}
         eraseCount = New Integer((memTypes.MEM_TOOMANY)) {}
         downloadCount = New Integer((memTypes.MEM_TOOMANY)) {}
         memoryCount = 0
         '
-        Dim param1 As String
-        Dim param2 As String
+        Dim strLine As String
+        Dim strFileProduct As String
         Dim strData As String
         Dim myMemType As Integer
         Dim merase As Boolean
         '
         For x = 1 To memTypes.MEM_TOOMANY
-            totalCount1(x) = 0
+            sectionMemType(x) = 0
             eraseCount(x) = 0
             downloadCount(x) = 0
         Next
@@ -608,8 +608,8 @@ Public Class FormUI
         out_record_length = 0
         out_load_offset = 0
         out_record_type = recTypes.REC_PRODUCT
-        param1 = BuildOutstring()
-        If (TxRecord(param1) = False) Then
+        strLine = BuildOutstring()
+        If (TxRecord(strLine) = False) Then
             GoTo ErrorExit2
         End If
         ' The product query must be answered by an ACK record whose data carries the product
@@ -618,7 +618,7 @@ Public Class FormUI
             InfoMessage("Aborted - Illegal record type.")
             GoTo ErrorExit2
         End If
-        param2 = ""
+        strFileProduct = ""
         strData = ""
         For x = 0 To (in_record_length - 1)
             strData = strData & Chr(in_data_buff(x))
@@ -634,8 +634,8 @@ Public Class FormUI
         lineCount = 0
         g_fileReader = New System.IO.StreamReader(g_strFileName)
         Do
-            param1 = g_fileReader.ReadLine
-            If (param1 Is Nothing) Then
+            strLine = g_fileReader.ReadLine
+            If (strLine Is Nothing) Then
                 g_fileReader.Close()
                 g_fileReader.Dispose()
                 If (memoryCount = 0) Then
@@ -644,18 +644,18 @@ Public Class FormUI
                 End If
                 Exit Do
             End If
-            If (param1.Length = 0) Then
+            If (strLine.Length = 0) Then
                 Continue Do
             End If
             ' Characters 8 and 9 of a record (1-based) hold its type: 00 is data, 01 end, 80
             ' memory type and BF product header.
-            If (Mid$(param1, 8, 2) = "00") Then
+            If (Mid$(strLine, 8, 2) = "00") Then
                 '
                 lineCount = (lineCount + 1)
                 '
             End If
-            If (Mid$(param1, 8, 2) = "BF") Then
-                If (param2 <> "") Then
+            If (Mid$(strLine, 8, 2) = "BF") Then
+                If (strFileProduct <> "") Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - More than one product header specified.")
@@ -663,9 +663,9 @@ Public Class FormUI
                 End If
                 '
                 Try
-                    BuildDataHexRecord(param1)
+                    BuildDataHexRecord(strLine)
                     For y = 0 To (out_record_length - 1)
-                        param2 = (param2 & Chr(out_data_buff(y)))
+                        strFileProduct = (strFileProduct & Chr(out_data_buff(y)))
                     Next
                     ' Only data records raise lineCount. Memory-type records may therefore come
                     ' before the product header, but no data record may.
@@ -679,12 +679,12 @@ Public Class FormUI
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - Invalid product header.")
-                    MsgBox(param1)
+                    MsgBox(strLine)
                     GoTo ErrorExit2
                 End Try
                 '
             End If
-            If (Mid$(param1, 8, 2) = "80") Then
+            If (Mid$(strLine, 8, 2) = "80") Then
                 memoryCount = (memoryCount + 1)
                 ' A file may hold at most three memory sections, because the count arrays are
                 ' indexed 1 to 3 by section number.
@@ -698,7 +698,7 @@ Public Class FormUI
                 Try
                     ' Characters 10 and 11 are the first data byte of the memory-type record,
                     ' which is the memory type code.
-                    totalCount1(memoryCount) = System.Convert.ToInt32(Mid$(param1, 10, 2), 16)
+                    sectionMemType(memoryCount) = System.Convert.ToInt32(Mid$(strLine, 10, 2), 16)
                 Catch ex As Exception
                     g_fileReader.Close()
                     g_fileReader.Dispose()
@@ -707,7 +707,7 @@ Public Class FormUI
                 End Try
                 ' Only codes 0 to 2 name a memory: MEM_STM_CODE_FLASH, MEM_STM_BMP_FLASH or
                 ' MEM_EEPROM.
-                If (totalCount1(memoryCount) >= memTypes.MEM_TOOMANY) Then
+                If (sectionMemType(memoryCount) >= memTypes.MEM_TOOMANY) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - Invalid target memory specified.")
@@ -722,7 +722,7 @@ Public Class FormUI
                 End If
                 '
             End If
-            If (Mid$(param1, 8, 2) = "01") Then
+            If (Mid$(strLine, 8, 2) = "01") Then
                 ' An end record before any memory record writes index 0, which the second pass
                 ' never reads.
                 downloadCount(memoryCount) = lineCount
@@ -735,25 +735,25 @@ Public Class FormUI
         Loop
         '
         memoryCount = 0
-        z = 0
+        sectionLines = 0
         lineCount = 0
         ' The file is reopened so the second pass starts at its first line.
         g_fileReader = New System.IO.StreamReader(g_strFileName)
         Do
-            param1 = g_fileReader.ReadLine
-            If (param1 Is Nothing) Then
+            strLine = g_fileReader.ReadLine
+            If (strLine Is Nothing) Then
                 g_fileReader.Close()
                 g_fileReader.Dispose()
                 InfoMessage("WARNING - No end record encountered.")
                 GoTo ErrorExit2
             End If
-            If (param1.Length = 0) Then
+            If (strLine.Length = 0) Then
                 Continue Do
             End If
             ' The first end record finishes the transfer, and lines after it are never sent.
-            If (Mid$(param1, 8, 2) = "01") Then
+            If (Mid$(strLine, 8, 2) = "01") Then
                 '
-                If (TxRecord(param1) = False) Then
+                If (TxRecord(strLine) = False) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     GoTo ErrorExit
@@ -769,19 +769,19 @@ Public Class FormUI
                 GoTo ErrorExit2
                 '
             End If
-            If (Mid$(param1, 8, 2) = "BF") Then
-                ' strData holds the product string the device returned. param2 holds the string
+            If (Mid$(strLine, 8, 2) = "BF") Then
+                ' strData holds the product string the device returned, and strFileProduct the one
                 ' from the file's header, read in the first pass.
-                If (strData <> param2) Then
+                If (strData <> strFileProduct) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - Product headers not compatible.")
                     GoTo ErrorExit2
                 End If
             End If
-            If (Mid$(param1, 8, 2) = "80") Then
+            If (Mid$(strLine, 8, 2) = "80") Then
                 memoryCount = (memoryCount + 1)
-                myMemType = totalCount1(memoryCount)
+                myMemType = sectionMemType(memoryCount)
                 Select Case myMemType
                     Case memTypes.MEM_STM_CODE_FLASH
                         InfoMessage("Application code FLASH.")
@@ -792,11 +792,11 @@ Public Class FormUI
                 End Select
                 System.Threading.Thread.Sleep(1000)
                 '
-                z = (downloadCount(memoryCount) - eraseCount(memoryCount))
+                sectionLines = (downloadCount(memoryCount) - eraseCount(memoryCount))
                 lineCount = 0
                 Progress(0)
                 '
-                If (TxRecord(param1) = False) Then
+                If (TxRecord(strLine) = False) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     GoTo ErrorExit
@@ -819,14 +819,14 @@ Public Class FormUI
                     ' Write-open record for flash has length 1, type 0x81 (REC_WRITE_OPEN) and
                     ' data 0xFF. Its checksum is -(0x01 + 0x81 + 0xFF) And 0xFF = 0x7F. The EEPROM
                     ' form carries 0x00 instead, which gives 0x7E.
-                    param1 = ":01000081FF7F"
+                    strLine = ":01000081FF7F"
                 Else
-                    param1 = ":01000081007E"
+                    strLine = ":01000081007E"
                 End If
                 Try
                     ' Written directly, not through TxRecord, because the loop below collects the
                     ' reply and accepts any number of ACK_NULL records before the final answer.
-                    SerialPort1.Write(param1)
+                    SerialPort1.Write(strLine)
                 Catch ex As Exception
                     g_fileReader.Close()
                     g_fileReader.Dispose()
@@ -888,19 +888,19 @@ ErrorExit5:
             Else
                 ' Every record other than a memory-type or end record, including the product
                 ' header and address records, is sent as read from the file and must be ACKed.
-                If (TxRecord(param1) = False) Then
+                If (TxRecord(strLine) = False) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     GoTo ErrorExit
                 End If
                 If (in_record_type <> recTypes.ACK) Then Exit Do
                 '
-                If (Mid$(param1, 8, 2) = "00") Then
+                If (Mid$(strLine, 8, 2) = "00") Then
                     lineCount = (lineCount + 1)
-                    ' With z = 20, each data record moves the bar 5 percent. z is nonzero for any
-                    ' section that holds data records.
-                    Progress(((100 * lineCount) \ z))
-                    If (lineCount = z) Then
+                    ' With sectionLines = 20, each data record moves the bar 5 percent. sectionLines is
+                    ' nonzero for any section that holds data records.
+                    Progress(((100 * lineCount) \ sectionLines))
+                    If (lineCount = sectionLines) Then
                         AppendInfo(" Done.")
                         Progress(100)
                         System.Threading.Thread.Sleep(1000)
@@ -960,25 +960,25 @@ Return
     ''' ofdDownloadFileName. A change to one procedure usually belongs in both.
     ''' </summary>
     Private Sub FullBackupTarget()
-        Dim totalCount1 As Integer()
+        Dim sectionMemType As Integer()
         Dim eraseCount As Integer()
         Dim downloadCount As Integer()
         Dim memoryCount As Integer
-        Dim x, y, z As Integer
+        Dim x, y, sectionLines As Integer
         '
-        totalCount1 = New Integer((memTypes.MEM_TOOMANY)) {}
+        sectionMemType = New Integer((memTypes.MEM_TOOMANY)) {}
         eraseCount = New Integer((memTypes.MEM_TOOMANY)) {}
         downloadCount = New Integer((memTypes.MEM_TOOMANY)) {}
         memoryCount = 0
         '
-        Dim param1 As String
-        Dim param2 As String
+        Dim strLine As String
+        Dim strFileProduct As String
         Dim strData As String
         Dim myMemType As Integer
         Dim merase As Boolean
         '
         For x = 1 To memTypes.MEM_TOOMANY
-            totalCount1(x) = 0
+            sectionMemType(x) = 0
             eraseCount(x) = 0
             downloadCount(x) = 0
         Next
@@ -993,15 +993,15 @@ Return
         out_record_length = 0
         out_load_offset = 0
         out_record_type = recTypes.REC_PRODUCT
-        param1 = BuildOutstring()
-        If (TxRecord(param1) = False) Then
+        strLine = BuildOutstring()
+        If (TxRecord(strLine) = False) Then
             GoTo ErrorExit2
         End If
         If (in_record_type <> recTypes.ACK) Then
             InfoMessage("Aborted - Illegal record type.")
             GoTo ErrorExit2
         End If
-        param2 = ""
+        strFileProduct = ""
         strData = ""
         For x = 0 To (in_record_length - 1)
             strData = strData & Chr(in_data_buff(x))
@@ -1016,8 +1016,8 @@ Return
         lineCount = 0
         g_fileReader = New System.IO.StreamReader(g_strFileName)
         Do
-            param1 = g_fileReader.ReadLine
-            If (param1 Is Nothing) Then
+            strLine = g_fileReader.ReadLine
+            If (strLine Is Nothing) Then
                 g_fileReader.Close()
                 g_fileReader.Dispose()
                 If (memoryCount = 0) Then
@@ -1026,16 +1026,16 @@ Return
                 End If
                 Exit Do
             End If
-            If (param1.Length = 0) Then
+            If (strLine.Length = 0) Then
                 Continue Do
             End If
-            If (Mid$(param1, 8, 2) = "00") Then
+            If (Mid$(strLine, 8, 2) = "00") Then
                 '
                 lineCount = (lineCount + 1)
                 '
             End If
-            If (Mid$(param1, 8, 2) = "BF") Then
-                If (param2 <> "") Then
+            If (Mid$(strLine, 8, 2) = "BF") Then
+                If (strFileProduct <> "") Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - More than one product header specified.")
@@ -1043,9 +1043,9 @@ Return
                 End If
                 '
                 Try
-                    BuildDataHexRecord(param1)
+                    BuildDataHexRecord(strLine)
                     For y = 0 To (out_record_length - 1)
-                        param2 = (param2 & Chr(out_data_buff(y)))
+                        strFileProduct = (strFileProduct & Chr(out_data_buff(y)))
                     Next
                     If (lineCount <> 0) Then
                         g_fileReader.Close()
@@ -1057,12 +1057,12 @@ Return
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - Invalid product header.")
-                    MsgBox(param1)
+                    MsgBox(strLine)
                     GoTo ErrorExit2
                 End Try
                 '
             End If
-            If (Mid$(param1, 8, 2) = "80") Then
+            If (Mid$(strLine, 8, 2) = "80") Then
                 memoryCount = (memoryCount + 1)
                 If (memoryCount > memTypes.MEM_TOOMANY) Then
                     g_fileReader.Close()
@@ -1072,14 +1072,14 @@ Return
                 End If
                 '
                 Try
-                    totalCount1(memoryCount) = System.Convert.ToInt32(Mid$(param1, 10, 2), 16)
+                    sectionMemType(memoryCount) = System.Convert.ToInt32(Mid$(strLine, 10, 2), 16)
                 Catch ex As Exception
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - Invalid target memory specifier.")
                     GoTo ErrorExit2
                 End Try
-                If (totalCount1(memoryCount) >= memTypes.MEM_TOOMANY) Then
+                If (sectionMemType(memoryCount) >= memTypes.MEM_TOOMANY) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - Invalid target memory specified.")
@@ -1091,7 +1091,7 @@ Return
                 End If
                 '
             End If
-            If (Mid$(param1, 8, 2) = "01") Then
+            If (Mid$(strLine, 8, 2) = "01") Then
                 downloadCount(memoryCount) = lineCount
             End If
             If shutdown Then
@@ -1102,23 +1102,23 @@ Return
         Loop
         '
         memoryCount = 0
-        z = 0
+        sectionLines = 0
         lineCount = 0
         g_fileReader = New System.IO.StreamReader(g_strFileName)
         Do
-            param1 = g_fileReader.ReadLine
-            If (param1 Is Nothing) Then
+            strLine = g_fileReader.ReadLine
+            If (strLine Is Nothing) Then
                 g_fileReader.Close()
                 g_fileReader.Dispose()
                 InfoMessage("WARNING - No end record encountered.")
                 GoTo ErrorExit2
             End If
-            If (param1.Length = 0) Then
+            If (strLine.Length = 0) Then
                 Continue Do
             End If
-            If (Mid$(param1, 8, 2) = "01") Then
+            If (Mid$(strLine, 8, 2) = "01") Then
                 '
-                If (TxRecord(param1) = False) Then
+                If (TxRecord(strLine) = False) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     GoTo ErrorExit
@@ -1132,17 +1132,17 @@ Return
                 GoTo ErrorExit2
                 '
             End If
-            If (Mid$(param1, 8, 2) = "BF") Then
-                If (strData <> param2) Then
+            If (Mid$(strLine, 8, 2) = "BF") Then
+                If (strData <> strFileProduct) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     InfoMessage("Aborted - Product headers not compatible.")
                     GoTo ErrorExit2
                 End If
             End If
-            If (Mid$(param1, 8, 2) = "80") Then
+            If (Mid$(strLine, 8, 2) = "80") Then
                 memoryCount = (memoryCount + 1)
-                myMemType = totalCount1(memoryCount)
+                myMemType = sectionMemType(memoryCount)
                 Select Case myMemType
                     Case memTypes.MEM_STM_CODE_FLASH
                         InfoMessage("Application code FLASH.")
@@ -1153,11 +1153,11 @@ Return
                 End Select
                 System.Threading.Thread.Sleep(1000)
                 '
-                z = (downloadCount(memoryCount) - eraseCount(memoryCount))
+                sectionLines = (downloadCount(memoryCount) - eraseCount(memoryCount))
                 lineCount = 0
                 Progress(0)
                 '
-                If (TxRecord(param1) = False) Then
+                If (TxRecord(strLine) = False) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     GoTo ErrorExit
@@ -1177,12 +1177,12 @@ Return
                         merase = False
                 End Select
                 If (merase = True) Then
-                    param1 = ":01000081FF7F"
+                    strLine = ":01000081FF7F"
                 Else
-                    param1 = ":01000081007E"
+                    strLine = ":01000081007E"
                 End If
                 Try
-                    SerialPort1.Write(param1)
+                    SerialPort1.Write(strLine)
                 Catch ex As Exception
                     g_fileReader.Close()
                     g_fileReader.Dispose()
@@ -1235,17 +1235,17 @@ ErrorExit5:
                 System.Threading.Thread.Sleep(1000)
                 '
             Else
-                If (TxRecord(param1) = False) Then
+                If (TxRecord(strLine) = False) Then
                     g_fileReader.Close()
                     g_fileReader.Dispose()
                     GoTo ErrorExit
                 End If
                 If (in_record_type <> recTypes.ACK) Then Exit Do
                 '
-                If (Mid$(param1, 8, 2) = "00") Then
+                If (Mid$(strLine, 8, 2) = "00") Then
                     lineCount = (lineCount + 1)
-                    Progress(((100 * lineCount) \ z))
-                    If (lineCount = z) Then
+                    Progress(((100 * lineCount) \ sectionLines))
+                    If (lineCount = sectionLines) Then
                         AppendInfo(" Done.")
                         Progress(100)
                         System.Threading.Thread.Sleep(1000)
