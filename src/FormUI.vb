@@ -1303,8 +1303,7 @@ Return
     ''' </summary>
     Private Sub RestoreFullTarget()
         Dim i As Integer
-        Dim param1 As String
-        Dim temp As String
+        Dim strError As String
 
         ' These regions are preset to 0xFF, so any byte the backup file does not cover is written
         ' as 0xFF. Bytes 0x80 to 0x83 are neither cleared nor sent.
@@ -1317,9 +1316,9 @@ Return
         For i = c_intNamesDataAddress To &HBFFF
             g_eeprom(i) = &HFF
         Next i
-        param1 = LoadEEPROMfromHEXfile()
-        If (param1 <> "") Then
-            InfoMessage("Aborted - " & param1)
+        strError = LoadEEPROMfromHEXfile()
+        If (strError <> "") Then
+            InfoMessage("Aborted - " & strError)
             GoTo ErrorExit
         End If
         ' LoadEEPROMfromHEXfile also returns an empty string when stopped by shutdown, so this
@@ -1333,8 +1332,7 @@ Return
             GoTo ErrorExit2
         End Try
         ' Memory-type record with data byte 02 (MEM_EEPROM), sent before any data record.
-        temp = c_strMemTypeRecord
-        If (SendStrLine(temp) = False) Then Exit Sub
+        If (SendStrLine(c_strMemTypeRecord) = False) Then Exit Sub
         ' configuration .. 9 including the null byte followed by 2 carriage returns
         g_intLineCount = 9
         ' Worked count: 9 + 2 * 4 = 17 for configuration, plus 32 * 4 * 8 = 1024 for names, 1041
@@ -1358,8 +1356,7 @@ Return
         Progress(100)
         AppendInfo(" Done.")
 
-        temp = c_strEndRecord
-        If (SendStrLine(temp) = False) Then Exit Sub
+        If (SendStrLine(c_strEndRecord) = False) Then Exit Sub
         InfoMessage("Full restore complete.")
 
         Exit Sub
@@ -1398,17 +1395,16 @@ ErrorExit2:
 
     Private Sub RestoreNameTarget()
         Dim i As Integer
-        Dim param1 As String
-        Dim temp As String
+        Dim strError As String
 
         ' Only the names region is preset to 0xFF. Configuration bytes loaded from the file are
         ' never sent by this action.
         For i = c_intNamesDataAddress To &HBFFF
             g_eeprom(i) = &HFF
         Next i
-        param1 = LoadEEPROMfromHEXfile()
-        If (param1 <> "") Then
-            InfoMessage("Aborted - " & param1)
+        strError = LoadEEPROMfromHEXfile()
+        If (strError <> "") Then
+            InfoMessage("Aborted - " & strError)
             GoTo ErrorExit
         End If
         If shutdown Then Exit Sub
@@ -1419,8 +1415,7 @@ ErrorExit2:
             InfoMessage("Aborted - COM port timeout.")
             GoTo ErrorExit2
         End Try
-        temp = c_strMemTypeRecord
-        If (SendStrLine(temp) = False) Then Exit Sub
+        If (SendStrLine(c_strMemTypeRecord) = False) Then Exit Sub
         ' All names take 1024 records (32 pockets * 4 blocks * 8 records). One pocket takes 32 (4
         ' blocks * 8 records).
         If (G_intRestoreCount < 0) Then
@@ -1452,8 +1447,7 @@ ErrorExit2:
         Progress(100)
         AppendInfo(" Done.")
 
-        temp = c_strEndRecord
-        If (SendStrLine(temp) = False) Then Exit Sub
+        If (SendStrLine(c_strEndRecord) = False) Then Exit Sub
         If (G_intRestoreCount < 0) Then
             InfoMessage("Names restore complete.")
         Else
@@ -1495,8 +1489,7 @@ ErrorExit2:
 
     Private Sub RestoreConfigTarget()
         Dim i As Integer
-        Dim param1 As String
-        Dim temp As String
+        Dim strError As String
 
         For i = 0 To &H7F
             g_eeprom(i) = &HFF
@@ -1504,9 +1497,9 @@ ErrorExit2:
         For i = c_intSystem2DataAddress To &HFF
             g_eeprom(i) = &HFF
         Next i
-        param1 = LoadEEPROMfromHEXfile()
-        If (param1 <> "") Then
-            InfoMessage("Aborted - " & param1)
+        strError = LoadEEPROMfromHEXfile()
+        If (strError <> "") Then
+            InfoMessage("Aborted - " & strError)
             GoTo ErrorExit
         End If
         If shutdown Then Exit Sub
@@ -1517,8 +1510,7 @@ ErrorExit2:
             InfoMessage("Aborted - COM port timeout.")
             GoTo ErrorExit2
         End Try
-        temp = c_strMemTypeRecord
-        If (SendStrLine(temp) = False) Then Exit Sub
+        If (SendStrLine(c_strMemTypeRecord) = False) Then Exit Sub
         ' configuration .. 9 including the null byte followed by 2 carriage returns
         g_intLineCount = 9
         ' The count of 17 stands against the 8 + 8 = 16 records actually sent, so the bar reaches
@@ -1534,8 +1526,7 @@ ErrorExit2:
         Progress(100)
         AppendInfo(" Done.")
 
-        temp = c_strEndRecord
-        If (SendStrLine(temp) = False) Then Exit Sub
+        If (SendStrLine(c_strEndRecord) = False) Then Exit Sub
         InfoMessage("Configuration restore complete.")
 
         Exit Sub
