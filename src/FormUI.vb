@@ -81,7 +81,7 @@ Public Class FormUI
     ''' <summary>
     ''' Pocket index from 0 to 31, or negative for all names.
     ''' </summary>
-    Private G_intRestoreCount As Integer
+    Private g_intRestorePocket As Integer
 
     Private DotTimer As New System.Timers.Timer
     Private COMStimeoutTimer As New System.Timers.Timer
@@ -1385,7 +1385,7 @@ ErrorExit2:
             Exit Sub
         End If
         '
-        G_intRestoreCount = (cbbRestoreName.SelectedIndex - 1)
+        g_intRestorePocket = (cbbRestoreName.SelectedIndex - 1)
         ClearInfoMessage()
         Progress(0)
         RestoreName = New System.Threading.Thread(AddressOf RestoreNameTarget)
@@ -1418,29 +1418,29 @@ ErrorExit2:
         If (SendStrLine(c_strMemTypeRecord) = False) Then Exit Sub
         ' All names take 1024 records (32 pockets * 4 blocks * 8 records). One pocket takes 32 (4
         ' blocks * 8 records).
-        If (G_intRestoreCount < 0) Then
+        If (g_intRestorePocket < 0) Then
             g_intLineCount = (32 * 4 * 8)
         Else
             g_intLineCount = c_intNumberOfPockets
         End If
         g_intLineCounter = 0
-        If (G_intRestoreCount < 0) Then
+        If (g_intRestorePocket < 0) Then
             g_intStartAddrs = c_intNamesDataAddress
             g_intBlockSize = c_intNamesDataLength
             If (DownloadEEPROM() = False) Then Exit Sub
         Else
             ' Each 0x1000 region holds 32 slots of 0x80 bytes, one per pocket. For example, pocket
-            ' 3 (count 2) starts at 0x8100 here, and at 0x9100, 0xA100 and 0xB100 below.
-            g_intStartAddrs = (c_intNamesDataAddress + (&H80 * G_intRestoreCount))
+            ' 3 (index 2) starts at 0x8100 here, and at 0x9100, 0xA100 and 0xB100 below.
+            g_intStartAddrs = (c_intNamesDataAddress + (&H80 * g_intRestorePocket))
             g_intBlockSize = &H80
             If (DownloadEEPROM() = False) Then Exit Sub
-            g_intStartAddrs = (&H9000 + (&H80 * G_intRestoreCount))
+            g_intStartAddrs = (&H9000 + (&H80 * g_intRestorePocket))
             g_intBlockSize = &H80
             If (DownloadEEPROM() = False) Then Exit Sub
-            g_intStartAddrs = (&HA000 + (&H80 * G_intRestoreCount))
+            g_intStartAddrs = (&HA000 + (&H80 * g_intRestorePocket))
             g_intBlockSize = &H80
             If (DownloadEEPROM() = False) Then Exit Sub
-            g_intStartAddrs = (&HB000 + (&H80 * G_intRestoreCount))
+            g_intStartAddrs = (&HB000 + (&H80 * g_intRestorePocket))
             g_intBlockSize = &H80
             If (DownloadEEPROM() = False) Then Exit Sub
         End If
@@ -1448,7 +1448,7 @@ ErrorExit2:
         AppendInfo(" Done.")
 
         If (SendStrLine(c_strEndRecord) = False) Then Exit Sub
-        If (G_intRestoreCount < 0) Then
+        If (g_intRestorePocket < 0) Then
             InfoMessage("Names restore complete.")
         Else
             InfoMessage("Name restore complete.")

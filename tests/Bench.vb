@@ -64,7 +64,7 @@ Friend Class Bench
     ''' <summary>Runs a job on a file, for the pocket (0 for ALL) that Restore Name takes.</summary>
     Public Function Run(ByVal job As String, ByVal file As String, Optional ByVal pocket As Integer = 0) As String
         SetField(Form, "g_strFileName", file)
-        SetField(Form, "G_intRestoreCount", pocket - 1)
+        SetField(Form, "g_intRestorePocket", pocket - 1)
         GetType(FormUI).GetMethod(job, Any).Invoke(Form, Nothing)
         Return Message(Form, "lblInfoMessage")
     End Function
