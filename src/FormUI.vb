@@ -385,31 +385,31 @@ Public Class FormUI
     Private Sub SerialPort1_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles SerialPort1.DataReceived
         Static in_data_buff_stl() As Integer = New Integer(256) {}
         Static in_data_buff_ctr_stl As Integer = 0
-        Static strTemp_stl As Integer
+        Static load_offset_stl As Integer
         Static hexbyte_stl As Integer
         Static checksum_stl As Integer
         Static record_type_stl As Integer
         Static record_length_stl As Integer
         Static strHexRecord_stl As String = ""
         Static ihexTstate_stl As Integer = ihexTstates.SEARCH_HEADER
-        Dim chardum As Integer
+        Dim inbyte As Integer
         Dim idx As Integer
-        Dim dum As Integer
+        Dim nibble As Integer
         '
         Try
             For idx = 1 To SerialPort1.BytesToRead
-                chardum = SerialPort1.ReadByte()
+                inbyte = SerialPort1.ReadByte()
                 '
                 If (strHexRecord_stl <> "") Then
-                    strHexRecord_stl &= Chr(chardum)
+                    strHexRecord_stl &= Chr(inbyte)
                 End If
                 '
-                If (chardum >= AscW("a")) Then
-                    dum = chardum - 97 + 10
-                ElseIf (chardum >= AscW("A")) Then
-                    dum = chardum - 65 + 10
+                If (inbyte >= AscW("a")) Then
+                    nibble = inbyte - 97 + 10
+                ElseIf (inbyte >= AscW("A")) Then
+                    nibble = inbyte - 65 + 10
                 Else
-                    dum = chardum - 48 + 0
+                    nibble = inbyte - 48 + 0
                 End If
                 '
                 Select Case ihexTstate_stl
@@ -417,39 +417,39 @@ Public Class FormUI
                     Case ihexTstates.SEARCH_HEADER
                         ' Synchronisation happens only in this state. A colon arriving mid-record
                         ' is converted like any other character.
-                        If (chardum = AscW(":")) Then
+                        If (inbyte = AscW(":")) Then
                             strHexRecord_stl = ":"
                             ihexTstate_stl = ihexTstates.RECLEN_1
                         End If
                     Case ihexTstates.RECLEN_1
-                        hexbyte_stl = 16 * dum
+                        hexbyte_stl = 16 * nibble
                         ihexTstate_stl = ihexTstates.RECLEN_0
                     Case ihexTstates.RECLEN_0
-                        hexbyte_stl += dum
+                        hexbyte_stl += nibble
                         record_length_stl = hexbyte_stl
                         checksum_stl = hexbyte_stl
                         ihexTstate_stl = ihexTstates.LOAD_OFFSET_3
                     Case ihexTstates.LOAD_OFFSET_3
-                        hexbyte_stl = 16 * dum
+                        hexbyte_stl = 16 * nibble
                         ihexTstate_stl = ihexTstates.LOAD_OFFSET_2
                     Case ihexTstates.LOAD_OFFSET_2
-                        hexbyte_stl += dum
-                        strTemp_stl = 256 * hexbyte_stl
+                        hexbyte_stl += nibble
+                        load_offset_stl = 256 * hexbyte_stl
                         checksum_stl += hexbyte_stl
                         ihexTstate_stl = ihexTstates.LOAD_OFFSET_1
                     Case ihexTstates.LOAD_OFFSET_1
-                        hexbyte_stl = 16 * dum
+                        hexbyte_stl = 16 * nibble
                         ihexTstate_stl = ihexTstates.LOAD_OFFSET_0
                     Case ihexTstates.LOAD_OFFSET_0
-                        hexbyte_stl += dum
-                        strTemp_stl += hexbyte_stl
+                        hexbyte_stl += nibble
+                        load_offset_stl += hexbyte_stl
                         checksum_stl += hexbyte_stl
                         ihexTstate_stl = ihexTstates.RECTYPE_1
                     Case ihexTstates.RECTYPE_1
-                        hexbyte_stl = 16 * dum
+                        hexbyte_stl = 16 * nibble
                         ihexTstate_stl = ihexTstates.RECTYPE_0
                     Case ihexTstates.RECTYPE_0
-                        hexbyte_stl += dum
+                        hexbyte_stl += nibble
                         record_type_stl = hexbyte_stl
                         checksum_stl += hexbyte_stl
                         in_data_buff_ctr_stl = 0
@@ -459,10 +459,10 @@ Public Class FormUI
                             ihexTstate_stl = ihexTstates.DATA_1
                         End If
                     Case ihexTstates.DATA_1
-                        hexbyte_stl = 16 * dum
+                        hexbyte_stl = 16 * nibble
                         ihexTstate_stl = ihexTstates.DATA_0
                     Case ihexTstates.DATA_0
-                        hexbyte_stl += dum
+                        hexbyte_stl += nibble
                         checksum_stl += hexbyte_stl
                         in_data_buff_stl(in_data_buff_ctr_stl) = hexbyte_stl
                         in_data_buff_ctr_stl += 1
@@ -472,10 +472,10 @@ Public Class FormUI
                             ihexTstate_stl = ihexTstates.DATA_1
                         End If
                     Case ihexTstates.CHKSUM_1
-                        hexbyte_stl = 16 * dum
+                        hexbyte_stl = 16 * nibble
                         ihexTstate_stl = ihexTstates.CHKSUM_0
                     Case ihexTstates.CHKSUM_0
-                        hexbyte_stl += dum
+                        hexbyte_stl += nibble
                         ' Two's complement of the byte sum, e.g. bytes 01 00 00 80 02 sum to 0x83
                         ' and give 0x7D. checksum_in holds this computed value and in_checksum
                         ' holds the received one; a good record has them equal.
@@ -483,7 +483,7 @@ Public Class FormUI
                         checksum_in = checksum_stl
                         in_checksum = hexbyte_stl
                         in_record_length = record_length_stl
-                        in_load_offset = strTemp_stl
+                        in_load_offset = load_offset_stl
                         in_record_type = record_type_stl
                         '
                         For in_data_buff_ctr_stl = 0 To record_length_stl
