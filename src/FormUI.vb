@@ -1307,7 +1307,7 @@ Return
 
         ' These regions are preset to 0xFF, so any byte the backup file does not cover is written
         ' as 0xFF. Bytes 0x80 to 0x83 are neither cleared nor sent.
-        For i = 0 To &H7F
+        For i = c_intSystem1DataAddress To &H7F
             g_eeprom(i) = &HFF
         Next i
         For i = c_intSystem2DataAddress To &HFF
@@ -1340,10 +1340,10 @@ Return
         ' Progress(100) completes it.
         g_intLineCount = g_intLineCount + 2 * 4
         ' names
-        g_intLineCount = g_intLineCount + 32 * 4 * 8
+        g_intLineCount = g_intLineCount + c_intNamesDataLength \ c_intRecordLength
         g_intLineCounter = 0
-        g_intStartAddrs = 0
-        g_intBlockSize = 128
+        g_intStartAddrs = c_intSystem1DataAddress
+        g_intBlockSize = c_intSystem1DataLength
         ' Three blocks are sent in address order: 0x00-0x7F, 0x84-0xFF and 0x8000-0xBFFF.
         ' g_intLineCounter carries over, so progress spans all three.
         If (DownloadEEPROM() = False) Then Exit Sub
@@ -1419,9 +1419,9 @@ ErrorExit2:
         ' All names take 1024 records (32 pockets * 4 blocks * 8 records). One pocket takes 32 (4
         ' blocks * 8 records).
         If (g_intRestorePocket < 0) Then
-            g_intLineCount = (32 * 4 * 8)
+            g_intLineCount = (c_intNamesDataLength \ c_intRecordLength)
         Else
-            g_intLineCount = c_intNumberOfPockets
+            g_intLineCount = (4 * c_intNameDataLength \ c_intRecordLength)
         End If
         g_intLineCounter = 0
         If (g_intRestorePocket < 0) Then
@@ -1431,17 +1431,17 @@ ErrorExit2:
         Else
             ' Each 0x1000 region holds 32 slots of 0x80 bytes, one per pocket. For example, pocket
             ' 3 (index 2) starts at 0x8100 here, and at 0x9100, 0xA100 and 0xB100 below.
-            g_intStartAddrs = (c_intNamesDataAddress + (&H80 * g_intRestorePocket))
-            g_intBlockSize = &H80
+            g_intStartAddrs = (c_intNamesDataAddress + (c_intNameDataLength * g_intRestorePocket))
+            g_intBlockSize = c_intNameDataLength
             If (DownloadEEPROM() = False) Then Exit Sub
-            g_intStartAddrs = (&H9000 + (&H80 * g_intRestorePocket))
-            g_intBlockSize = &H80
+            g_intStartAddrs = (&H9000 + (c_intNameDataLength * g_intRestorePocket))
+            g_intBlockSize = c_intNameDataLength
             If (DownloadEEPROM() = False) Then Exit Sub
-            g_intStartAddrs = (&HA000 + (&H80 * g_intRestorePocket))
-            g_intBlockSize = &H80
+            g_intStartAddrs = (&HA000 + (c_intNameDataLength * g_intRestorePocket))
+            g_intBlockSize = c_intNameDataLength
             If (DownloadEEPROM() = False) Then Exit Sub
-            g_intStartAddrs = (&HB000 + (&H80 * g_intRestorePocket))
-            g_intBlockSize = &H80
+            g_intStartAddrs = (&HB000 + (c_intNameDataLength * g_intRestorePocket))
+            g_intBlockSize = c_intNameDataLength
             If (DownloadEEPROM() = False) Then Exit Sub
         End If
         Progress(100)
@@ -1491,7 +1491,7 @@ ErrorExit2:
         Dim i As Integer
         Dim strError As String
 
-        For i = 0 To &H7F
+        For i = c_intSystem1DataAddress To &H7F
             g_eeprom(i) = &HFF
         Next i
         For i = c_intSystem2DataAddress To &HFF
@@ -1517,8 +1517,8 @@ ErrorExit2:
         ' 100 * 16 \ 17 = 94 before Progress(100).
         g_intLineCount = g_intLineCount + 2 * 4
         g_intLineCounter = 0
-        g_intStartAddrs = 0
-        g_intBlockSize = &H80
+        g_intStartAddrs = c_intSystem1DataAddress
+        g_intBlockSize = c_intSystem1DataLength
         If (DownloadEEPROM() = False) Then Exit Sub
         g_intStartAddrs = c_intSystem2DataAddress
         g_intBlockSize = c_intSystem2DataLength
@@ -1602,7 +1602,7 @@ ErrorExit2:
         intLoadOffset = intStartAddress
         '
         Do
-            out_record_length = (16 - (intLoadOffset And &HF))
+            out_record_length = (c_intRecordLength - (intLoadOffset And &HF))
             out_load_offset = (intLoadOffset And &HFFFF)
             out_record_type = recTypes.REC_DATA
 
@@ -1644,7 +1644,7 @@ ErrorExit2:
             ' The length runs up to the next multiple of 16. For example, 0x84 gives 12 bytes
             ' (0x84-0x8F), and later records are 16. If start + size is not a multiple of 16, the
             ' last record runs past the block end.
-            out_record_length = (16 - (intLoadOffset And &HF))
+            out_record_length = (c_intRecordLength - (intLoadOffset And &HF))
             out_load_offset = (intLoadOffset And &HFFFF)
             out_record_type = recTypes.REC_DATA
 
@@ -1682,10 +1682,10 @@ ErrorExit2:
         intLoadOffset = g_intStartAddrs
         '
         Do
-            out_data_buff(0) = (16 - (intLoadOffset And &HF))
+            out_data_buff(0) = (c_intRecordLength - (intLoadOffset And &HF))
             out_record_length = 1
             out_load_offset = (intLoadOffset And &HFFFF)
-            out_record_type = &H84
+            out_record_type = recTypes.REC_READ
             '
             strTemp = BuildOutstring()
             If (SendStrLineRead(strTemp) = False) Then Return False
@@ -1719,10 +1719,10 @@ ErrorExit2:
         intLoadOffset = g_intStartAddrs
         '
         Do
-            out_data_buff(0) = (16 - (intLoadOffset And &HF))
+            out_data_buff(0) = (c_intRecordLength - (intLoadOffset And &HF))
             out_record_length = 1
             out_load_offset = (intLoadOffset And &HFFFF)
-            out_record_type = &H84
+            out_record_type = recTypes.REC_READ
             '
             strTemp = BuildOutstring()
             If (SendStrLineRead(strTemp) = False) Then Return False
