@@ -1820,7 +1820,7 @@ ErrorExit2:
             If (out_record_type = recTypes.REC_EOF) Then Exit Do
             If (out_record_type = recTypes.REC_MEMtype) Then Exit Do
             If (out_record_type = recTypes.REC_EXTD_SEG_ADDRS) Then
-                g_intAddrsUSBA = (CInt(out_data_buff(0)) * 256 + CInt(out_data_buff(1)))
+                g_intAddrsUSBA = (out_data_buff(0) * 256 + out_data_buff(1))
                 ' The segment value is multiplied by 16. For example, 0x0800 gives a base of
                 ' 0x8000, so a record at offset 0x0010 lands at 0x8010. Values up to 4096 (base
                 ' 0x10000) pass this check.
@@ -1830,7 +1830,7 @@ ErrorExit2:
                 End If
             End If
             If (out_record_type = recTypes.REC_DATA) Then
-                intAddr = (g_intAddrsUSBA * 16 + CInt(out_load_offset))
+                intAddr = (g_intAddrsUSBA * 16 + out_load_offset)
                 ' Data records starting at 0x80-0x83 or 0x100-0x1FF are refused. Only the start
                 ' address is checked, not the bytes that follow it.
                 If (((intAddr >= &H80) And (intAddr <= &H83)) Or ((intAddr >= &H100) And (intAddr <= &H1FF))) Then
