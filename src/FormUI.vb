@@ -1592,9 +1592,9 @@ ErrorExit2:
 
     ''' <summary>
     ''' Uses the same record layout as DownloadEEPROM, written to g_fileWriter, which the caller
-    ''' must have opened. The g_intBlockSize parameter shadows the field of that name.
+    ''' must have opened.
     ''' </summary>
-    Public Function SaveEEPROM(ByVal intStartAddress As Integer, ByVal g_intBlockSize As Integer) As Boolean
+    Public Function SaveEEPROM(ByVal intStartAddress As Integer, ByVal intBlockSize As Integer) As Boolean
         Dim intLoadOffset As Integer
         Dim i As Integer
         Dim strTemp As String
@@ -1622,7 +1622,7 @@ ErrorExit2:
             '
             If shutdown Then Return False
 
-        Loop While (intLoadOffset < (intStartAddress + g_intBlockSize))
+        Loop While (intLoadOffset < (intStartAddress + intBlockSize))
 
         Return (True)
 
